@@ -399,7 +399,7 @@ Module Main
         Console.WriteLine("                  double quotes.")
         Console.WriteLine("  files_pattern   File name pattern of files that should")
         Console.WriteLine("                  be indexed. Wildcards * and ? are allowed. You can")
-        Console.WriteLine("                  separate multiple patterns by :. If the")
+        Console.WriteLine("                  separate multiple patterns by ;. If the")
         Console.WriteLine("                  pattern contains white spaces, surround it with")
         Console.WriteLine("                  double quotes.")
         Console.WriteLine("  output_file     Absolute path to resulting index HTML file.")
