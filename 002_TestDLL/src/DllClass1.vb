@@ -3,12 +3,14 @@ Imports System
 
 Public Class DllClass1
 
+    Private m_prop1 As String
+
     Public Property prop1() As String
         Get
-
+            Return m_prop1
         End Get
         Set(ByVal Value As String)
-
+            m_prop1 = Value
         End Set
     End Property
     Friend Property prop2() As sampleEnum
