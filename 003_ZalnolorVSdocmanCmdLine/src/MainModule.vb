@@ -19,7 +19,6 @@ Module MainModule
     End Enum
 
     Private DteOutputWindowEvents As Object
-    Private dteType As Type
 
     ''' <summary>
     ''' The message filter only works on an STA thread, so this attribute must stay.
@@ -312,10 +311,9 @@ Module MainModule
         End Select
 
         Try
-            ' An unregistered ProgID yields Nothing, and CreateInstance then throws; both cases
-            ' become VisualStudioNotFoundException.
-            dteType = Type.GetTypeFromProgID(progID)
-            getProperDTE = Activator.CreateInstance(dteType)
+            ' CreateObject throws for an unregistered ProgID; that becomes
+            ' VisualStudioNotFoundException.
+            getProperDTE = CreateObject(progID)
         Catch ex As Exception
             Throw New VisualStudioNotFoundException(vsName)
         End Try
