@@ -29,18 +29,20 @@ Public Class DocumentationAddin
                 log("Compiling project " & dte.selectedProject.Name & " (" & dte.selectedProject.FullName & ") with profile """ & profile & """.")
             Case "CompileSolution"
                 log("Compiling solution " & solutionName & " with profile """ & profile & """, each project into its own documentation.")
-                For Each prj As Project In dte.Solution.Projects
-                    log("Compiling project " & prj.Name & " (" & prj.FullName & ").")
-                Next
+                logProjects("Compiling")
             Case "CompileSolutionToOne"
                 log("Compiling solution " & solutionName & " with profile """ & profile & """ into single documentation, base project " & args.Groups(2).Value & ".")
-                For Each prj As Project In dte.Solution.Projects
-                    log("Adding project " & prj.Name & " (" & prj.FullName & ").")
-                Next
+                logProjects("Adding")
             Case Else
                 Throw New ArgumentException("Unknown command: " & command)
         End Select
         log("Done.")
+    End Sub
+
+    Private Sub logProjects(ByVal verb As String)
+        For Each prj As Project In dte.Solution.Projects
+            log(verb & " project " & prj.Name & " (" & prj.FullName & ").")
+        Next
     End Sub
 
     Private Sub log(ByVal text As String)

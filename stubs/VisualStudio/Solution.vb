@@ -12,14 +12,15 @@ Public Class Solution
 
     Public Sub Open(ByVal fileName As String)
         Close()
-        Dim dir As String = Path.GetDirectoryName(Path.GetFullPath(fileName))
+        Dim slnFile As String = Path.GetFullPath(fileName)
+        Dim dir As String = Path.GetDirectoryName(slnFile)
         For Each line As String In File.ReadAllLines(fileName)
             Dim m As Match = projectLine.Match(line)
             If m.Success Then
                 Projects.Add(New Project(m.Groups(1).Value, Path.GetFullPath(Path.Combine(dir, m.Groups(2).Value.Replace("\"c, Path.DirectorySeparatorChar)))))
             End If
         Next
-        FullName = Path.GetFullPath(fileName)
+        FullName = slnFile
         IsOpen = True
     End Sub
 
