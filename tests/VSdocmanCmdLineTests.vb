@@ -74,6 +74,11 @@ Public Class VSdocmanCmdLineTests
         Assert.Equal(2, RunCmdLine("/operation", "compileProject").Code)
         Assert.Equal(2, RunCmdLine("/operation", "compileSolutionToSingle", sln).Code)
 
+        ' Without parsed arguments no argument exists.
+        Assert.False(New Zalnolor.VSdocmanCmdLine.CommandLineArguments(New String() {}).argumentExists("/profile"))
+        Assert.False(New Zalnolor.VSdocmanCmdLine.CommandLineArguments(Zalnolor.VSdocmanCmdLine.vsVersions.latest,
+            Zalnolor.VSdocmanCmdLine.vsdocmanOperations.compileSolution, sln, "", "", "default").argumentExists("/profile"))
+
         Dim oldVs = RunCmdLine("/vs", "2005", "/operation", "compileSolution", sln)
         Assert.Equal(1, oldVs.Code)
         Assert.Contains("ERROR: The Visual Studio 2005 couldn't be found.", oldVs.Output)

@@ -60,7 +60,7 @@ Module Main
     Const unicodeWordChars As String = "[\p{Lu}\p{Ll}\p{Lt}\p{Nd}\w]+"
     Private scriptSearcher1 As New System.Text.RegularExpressions.Regex("<( )*script([^>])*>")
     Private scriptSearcher2 As New System.Text.RegularExpressions.Regex("(<( )*(/)( )*script( )*>)")
-    Private scriptSearcher3 As New System.Text.RegularExpressions.Regex("(<script>).*(</script>)")
+    Private scriptSearcher3 As New System.Text.RegularExpressions.Regex("(<script>).*?(</script>)", System.Text.RegularExpressions.RegexOptions.Singleline)
     Private tagSearcher As New System.Text.RegularExpressions.Regex("<[^>]*>")
     Private entitySearcher As New System.Text.RegularExpressions.Regex("&(.{2,6});")
     Private wordSearcher As New System.Text.RegularExpressions.Regex(unicodeWordChars)
@@ -200,8 +200,8 @@ Module Main
             ' Remove scripts and their contents.
             htmlText = scriptSearcher1.Replace(htmlText, "<script>")
             htmlText = scriptSearcher2.Replace(htmlText, "</script>")
-            ' Without RegexOptions.Singleline "." stops at line breaks, so a match stays within
-            ' one line and runs greedily from the first "<script>" to the last "</script>" on it.
+            ' RegexOptions.Singleline lets a match span lines; the lazy ".*?" ends it at the first
+            ' "</script>", so text between two scripts stays.
             htmlText = scriptSearcher3.Replace(htmlText, String.Empty)
 
             ' Remove HTML tags.

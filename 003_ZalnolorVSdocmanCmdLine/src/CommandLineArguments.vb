@@ -22,7 +22,7 @@ End Enum
 ''' unconsumed element is the project or solution path.
 ''' </summary>
 Class CommandLineArguments
-    Private original_args() As String
+    Private original_args() As String = {}
     Private m_noArguments As Boolean = True
     Private m_help As Boolean = False
     Private m_vsVersion As vsVersions = vsVersions.latest

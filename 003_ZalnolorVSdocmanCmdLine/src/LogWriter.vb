@@ -39,11 +39,15 @@ Public Class LogWriter
 
     Friend Sub stopLogging()
         Try
-            logTimer.Stop()
-            ' A last read picks up text written after the final tick.
-            checkLogFile()
-            sr.Close()
-            fs.Close()
+            ' The timer is not started when the add-in was not found.
+            If logTimer IsNot Nothing Then logTimer.Stop()
+            ' A last read picks up text written after the final tick. Stop does not wait for a
+            ' tick that is still reading, so the lock keeps the close from meeting it.
+            SyncLock sr
+                checkLogFile()
+                sr.Close()
+                fs.Close()
+            End SyncLock
             File.Delete(tmpLogFile)
         Catch ex As Exception
         End Try
@@ -58,7 +62,9 @@ Public Class LogWriter
             End If
 
             Me.processingTick = True
-            checkLogFile()
+            SyncLock sr
+                checkLogFile()
+            End SyncLock
         Catch ex As Exception
         End Try
 

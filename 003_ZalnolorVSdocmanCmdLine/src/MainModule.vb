@@ -29,6 +29,7 @@ Module MainModule
         Dim i As Integer
         Dim DTE2 As Object
         Dim VSdocman As Object
+        Dim logWriterObj As LogWriter
 
         Try
             cmdLineArgs = New CommandLineArguments(args)
@@ -98,7 +99,7 @@ Module MainModule
                 Console.WriteLine(" (" & DTE2.Name & " " & DTE2.Version & ").")
             End If
 
-            Dim logWriterObj As LogWriter = New LogWriter
+            logWriterObj = New LogWriter
 
             ' The add-in collection is 1-based. If several names contain "VSdocman" the last one
             ' wins. If none does, VSdocman stays Nothing, the next line throws, and the run ends
@@ -159,7 +160,9 @@ Module MainModule
             Return exitCodes.vsNotFound
         Catch ex As Exception
             ' Cleanup is best effort. DTE2 may be Nothing or the process may be gone, and errors
-            ' are swallowed so that vsError is still returned.
+            ' are swallowed so that vsError is still returned. The log is echoed and its temp file
+            ' deleted first.
+            If logWriterObj IsNot Nothing Then logWriterObj.stopLogging()
             Console.WriteLine("ERROR: " & ex.ToString)
             Try
                 DTE2.UserControl = False
@@ -227,6 +230,8 @@ Module MainModule
             prjItem.Select(1)
 
         Catch ex As Exception
+            ' Without the selection the command would compile no or another project.
+            Throw
         End Try
     End Sub
 
