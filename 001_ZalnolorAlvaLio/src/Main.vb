@@ -235,16 +235,16 @@ Module Main
     '
     Private Function getTitle(ByVal htmlText As String) As String
         Dim str As String = String.Empty
-        Dim bt1 As String = "<title>"
-        Dim bt2 As String = "</title>"
-        Dim upper As String = htmlText.ToLower
+        Dim startTag As String = "<title>"
+        Dim endTag As String = "</title>"
+        Dim lower As String = htmlText.ToLower
         Dim pos1, pos2 As Integer
-        pos1 = upper.IndexOf(bt1)
+        pos1 = lower.IndexOf(startTag)
         ' If either tag is missing, IndexOf gives -1, the length below becomes negative and
         ' Substring throws, giving an empty title. Example: "<title>Abc</title>" gives pos1 = 7,
         ' pos2 = 10, title "Abc".
-        pos2 = upper.IndexOf(bt2)
-        pos1 += bt1.Length
+        pos2 = lower.IndexOf(endTag)
+        pos1 += startTag.Length
         Try
             str = htmlText.Substring(pos1, pos2 - pos1)
         Catch ex As Exception
@@ -262,13 +262,13 @@ Module Main
     Private Function getWords(ByVal text As String) As Hashtable
         Try
             Dim words As System.Text.RegularExpressions.MatchCollection = wordSearcher.Matches(text)
-            Dim words2 As New Hashtable()
+            Dim uniqueWords As New Hashtable()
             ' See: http://dotnetperls.com/match
             ' See: http://www.regular-expressions.info/properties.html
             For Each word As System.Text.RegularExpressions.Match In words
-                words2(word.Value) = word.Value
+                uniqueWords(word.Value) = word.Value
             Next
-            Return words2
+            Return uniqueWords
         Catch ex As Exception
         End Try
     End Function
