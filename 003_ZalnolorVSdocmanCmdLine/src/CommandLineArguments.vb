@@ -35,7 +35,7 @@ Class CommandLineArguments
     ''' </summary>
     Private m_profileName As String = "default"
 
-#Region " Properites "
+#Region " Properties "
 
     Friend ReadOnly Property noArguments() As Boolean
         Get

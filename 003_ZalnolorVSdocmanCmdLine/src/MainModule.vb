@@ -208,24 +208,24 @@ Module MainModule
 
 
     Private Sub activateProject(ByVal projFile As String, ByVal objDte As Object)
-        Dim i As System.Object
+        Dim project As System.Object
         Dim prjName As String
-        Dim dte2Obj As Object
+        Dim solutionExplorer As Object
         Dim prjItem As Object
 
         Try
-            For Each i In objDte.Solution.Projects
+            For Each project In objDte.Solution.Projects
                 ' Paths are compared without regard to case.
-                If (i.FullName.ToLower = projFile.ToLower) Then
+                If (project.FullName.ToLower = projFile.ToLower) Then
                     Exit For
                 End If
             Next
 
             ' The item path is solution name then project name, e.g. "MySln\MyProj" for
             ' C:\src\MySln.sln.
-            prjName = Path.GetFileNameWithoutExtension(objDte.Solution.FullName) & "\" & i.Name
-            dte2Obj = objDte.Windows.Item("{3AE79031-E1BC-11D0-8F78-00A0C9110057}").Object
-            prjItem = dte2Obj.GetItem(prjName)
+            prjName = Path.GetFileNameWithoutExtension(objDte.Solution.FullName) & "\" & project.Name
+            solutionExplorer = objDte.Windows.Item("{3AE79031-E1BC-11D0-8F78-00A0C9110057}").Object
+            prjItem = solutionExplorer.GetItem(prjName)
             ' 1 replaces the current selection with this item.
             prjItem.Select(1)
 
