@@ -18,11 +18,11 @@ Module Module1
                 Return RETURN_ERROR
             End If
 
-            Dim filename, param1, param2, dirName, fname As String
+            Dim filename, inputCodepage, outputCodepage, dirName, fname As String
 
             filename = args(0)
-            param1 = args(1)
-            param2 = args(2)
+            inputCodepage = args(1)
+            outputCodepage = args(2)
 
             If filename.StartsWith("""") Then filename = filename.Substring(1)
             If filename.EndsWith("""") Then filename = filename.Substring(0, filename.Length - 1)
@@ -39,7 +39,7 @@ Module Module1
             For Each fname In Directory.GetFiles(dirName, fname)
                 ' GetFiles returns full paths, so Combine yields the path as given. The first
                 ' failure stops the run, and files already converted stay converted.
-                If processFile(Path.Combine(dirName, fname), param1, param2) = RETURN_ERROR Then
+                If processFile(Path.Combine(dirName, fname), inputCodepage, outputCodepage) = RETURN_ERROR Then
                     Return RETURN_ERROR
                 End If
             Next
